@@ -209,7 +209,7 @@ errhandler:
                     .sName = IIf(iTitleRowOffset = 0, "", rRange.Offset(iTitleRowOffset, iRowOffset).Value)
                     .sUnits = IIf(iUnitsRowOffset = 0, "", Trim(rRange.Offset(iUnitsRowOffset, iRowOffset).Value))
                     If StrComp(.sName, "CpItemDescription", vbTextCompare) = 0 Then
-                        iIndexToItemDescription = iTitleRowOffset
+                        iIndexToItemDescription = miMaxHeadings
                     End If
                     If gSP3DiConfig.bGetDefaultAttributeType(sTmp, sPossibleAttributeType) Then
                         If StrComp(sPossibleAttributeType, "Value", vbTextCompare) = 0 Then
@@ -514,6 +514,7 @@ errhandler:
             sError = "There should be a column """ & mAreaIndexes(theIndex).sHeaderName & """ In the spreadsheets"
             sError &= vbCr & "yet this cannot be found."
             sError &= vbCr & "Please correct this before continuing"
+            MessageBox.Show(sError, "Spreadsheet Error", MessageBoxButtons.OK, MessageBoxIcon.Stop)
         Else
             bValidOffset = True
         End If
@@ -543,6 +544,7 @@ errhandler:
             sError &= "The column heading Row of " & gSP3DiConfig.sGetAttributeAtEnum(SP3DIConfig.Main200.eSaveNames.eBaseColumn)
             sError &= vbCr & "Does not contain any data"
             sError &= vbCr & "Please correct this before continuing"
+            MessageBox.Show(sError, "Spreadsheet Error", MessageBoxButtons.OK, MessageBoxIcon.Stop)
             Exit Function
         End If
 
@@ -573,6 +575,7 @@ errhandler:
                                                 SP3DIConfig.Main200.eSaveNames.eStaticCompName)
                     sError &= " Yet this cell is blank"
                     sError &= vbCr & "Please correct this before continuing"
+                    MessageBox.Show(sError, "Spreadsheet Error", MessageBoxButtons.OK, MessageBoxIcon.Stop)
                     Exit Function
                 End If
             End If
@@ -600,6 +603,7 @@ errhandler:
                         Dim sError As String = ""
                         sError &= "The component name is not correctly specified"
                         sError &= vbCr & "Please correct this before continuing"
+                        MessageBox.Show(sError, "Spreadsheet Error", MessageBoxButtons.OK, MessageBoxIcon.Stop)
                     End If
                 End If
             End If

@@ -172,7 +172,8 @@ Friend Class clsAttribute
 
 
     ''' <summary>
-    ''' Only the first call looks up the limits. Every path returns True.
+    ''' Only the first call looks up the limits. Returns False, with sMessage set, when dValue is
+    ''' below a found minimum or above a found maximum.
     ''' </summary>
     Public Function bIsValueInRange(ByRef Equip As AspenTech.Interop.AspenIcarus.ICAPICOM.ICObject, ByRef sMessage As String, ByRef dValue As Double) As Boolean
 
@@ -209,6 +210,14 @@ Friend Class clsAttribute
         End If
 
         On Error GoTo 0
+        If (mFoundMinMax And 2) <> 0 And dValue < dMin Then
+            sMessage = sGetNiceComponentAttNdValue(Equip.Name, sAttName, CStr(dValue)) & " This is below the minimum of " & dMin & "."
+            Return False
+        End If
+        If (mFoundMinMax And 4) <> 0 And dValue > dMax Then
+            sMessage = sGetNiceComponentAttNdValue(Equip.Name, sAttName, CStr(dValue)) & " This is above the maximum of " & dMax & "."
+            Return False
+        End If
         bIsValueInRange = True
     End Function
 

@@ -116,7 +116,7 @@ Public Class clsMain200
 
 
     ''' <summary>
-    ''' A missing file returns without loading or reporting anything.
+    ''' A missing file is reported, and nothing is loaded.
     ''' </summary>
     Public Sub LoadXMLFileToIcarus(ByRef sFileName As String)
         'The only thing VB needs to do is make sure the file actually exists.
@@ -126,6 +126,7 @@ Public Class clsMain200
         objXMLDoc = New Xml.XmlDocument
         If Not FileExists(sFileName) Then
             sMessage = "The xml file " & sFileName & vbCr & "Does not exist"
+            MessageBox.Show(sMessage, "File Not Found", MessageBoxButtons.OK, MessageBoxIcon.Stop)
             Return
         End If
 
@@ -138,15 +139,22 @@ Public Class clsMain200
 
 
     ''' <summary>
-    ''' LoadXMLDocBackEnd reads gSP3DiConfig, which PerformConversion releases when it finishes, so
-    ''' this path needs a loaded configuration.
+    ''' Loads the configuration from gSP3DiConfigDir, as PerformConversion does, for
+    ''' LoadXMLDocBackEnd, and releases it afterwards.
     ''' </summary>
     Public Sub LoadXMLDocToIcarus(ByRef objXMLDoc As Xml.XmlDocument)
         gobjXMLDoc = objXMLDoc
 
         'Assume they have already set up the path, ini file name etc.
+        gSP3DiConfig = New SP3DIConfig.Main200
+        If gSP3DiConfigDir <> "" Then
+            gSP3DiConfig.SetIniFileNames(gSP3DiConfigDir)
+        End If
+        gSP3DiConfig.Load()
 
         LoadXMLDocBackEnd()
+
+        gSP3DiConfig = Nothing
 
     End Sub
 
@@ -210,11 +218,10 @@ Public Class clsMain200
         If gElementNode Is Nothing Then
             Dim sBigErrorText As String
 
-            'This should be in the error Log Return
-
             sBigErrorText = "The element node <IcarusInputData> is not present in the DOM"
 
             sBigErrorText = sBigErrorText & vbCr & "aborting conversion"
+            gLogFile.sWriteMessage(sBigErrorText)
             Return False
         End If
 
@@ -521,7 +528,7 @@ Public Class clsMain200
                         Case eProcessObjectType.eProcessArea
                             bOK = (IcarusObj.Open(sName, ICAPICOM.icObjectClassType.icClassProjectArea, Proj) <> 0)
                         Case eProcessObjectType.eProcessEquipment
-                            bOK = (IcarusObj.Open(sName, ICAPICOM.icObjectClassType.icClassProjectComponent, ProcessObjectType, sEquipmentType) <> 0)
+                            bOK = (IcarusObj.Open(sName, ICAPICOM.icObjectClassType.icClassProjectComponent, Object_Renamed, sEquipmentType) <> 0)
                     End Select
 
 
@@ -535,11 +542,13 @@ Public Class clsMain200
                                 bOK = (IcarusObj.Create(sName, ICAPICOM.icObjectClassType.icClassProjectArea, Proj) <> 0)
                                 If Not bOK Then
                                     sBigErrorText = "Tried to Create Area " & sName & " in Icarus but this failed"
+                                    gLogFile.sWriteMessage(sBigErrorText)
                                 End If
                             Case eProcessObjectType.eProcessEquipment
                                 bOK = (IcarusObj.Create(sName, ICAPICOM.icObjectClassType.icClassProjectComponent, Object_Renamed, sEquipmentType) <> 0)
                                 If Not bOK Then
                                     sBigErrorText = "Tried to Create Equipment " & sName & " in Icarus but this failed"
+                                    gLogFile.sWriteMessage(sBigErrorText)
                                 End If
                         End Select
 
@@ -631,8 +640,8 @@ Public Class clsMain200
     End Function
 
     ''' <summary>
-    ''' Returns False only when Initialize fails and no Icarus system ProgID is configured. While
-    ''' one is configured, it keeps retrying.
+    ''' Returns False when Initialize fails and no Icarus system ProgID is configured. While one is
+    ''' configured, the user is asked to retry, and Cancel returns False.
     ''' </summary>
     Private Function bMakeSureIcarusIsUp(ByRef Icarus As ICAPICOM.System) As Boolean
         Dim bOK As Boolean
@@ -681,6 +690,7 @@ Public Class clsMain200
 
             If sComProgID <> "" Then
                 sMessage = "Failed to Initialize Icarus!"
+                bCancel = (MessageBox.Show(sMessage, "Initialize Error", MessageBoxButtons.RetryCancel, MessageBoxIcon.Exclamation) = DialogResult.Cancel)
             Else
                 bCancel = True
             End If
@@ -790,7 +800,7 @@ Public Class clsMain200
 
         With gSP3DiConfig
             ' Repeats until the configured folder, a non-zero sheet count and every general-values
-            ' workbook are all present.
+            ' workbook are all present, or the user cancels.
             Do
                 gsFolderContainingSheets = .sGetAttributeAtEnum(SP3DIConfig.Main200.eSaveNames.eExcelDirecotry)
 
@@ -816,6 +826,10 @@ Public Class clsMain200
 Continue_Loop:
                 If Not bOK Then
                     sMessage = "The spreadsheets defined in the configuration files were not valid."
+                    If MessageBox.Show(sMessage, "Configuration Error", MessageBoxButtons.RetryCancel, MessageBoxIcon.Exclamation) = DialogResult.Cancel Then
+                        Excel_app.Quit()
+                        Return False
+                    End If
                 End If
             Loop While Not bOK
 
@@ -884,6 +898,7 @@ Continue_Loop:
                             On Error GoTo 0
                             If sh Is Nothing Then
                                 sMessage = "The spreadsheet: " & FileName & vbCr & "does not have any worksheets defined. " & vbCr & "Please correct the spreadsheet"
+                                MessageBox.Show(sMessage, "Spreadsheet Error", MessageBoxButtons.OK, MessageBoxIcon.Stop)
                                 Return False
                             End If
                         Else
@@ -892,6 +907,7 @@ Continue_Loop:
 
                             If sh Is Nothing Then
                                 sMessage = "The spreadsheet: " & FileName & vbCr & "does not have a worksheet called: " & sName & vbCr & "either change the configuration file, or correct the spreadsheet"
+                                MessageBox.Show(sMessage, "Spreadsheet Error", MessageBoxButtons.OK, MessageBoxIcon.Stop)
                                 Return False
                             End If
                         End If
