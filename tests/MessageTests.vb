@@ -4,15 +4,66 @@ Imports Xunit
 
 Public Class MessageTests
 
+    Private Shared Function objMainFor(ByVal sDir As String) As clsMain200
+        objMainFor = New clsMain200
+        objMainFor.SetIniFileDir(sDir)
+    End Function
+
     <Fact>
     Public Sub AMissingWorkbookAsksToRetryAndCancelLoadsNothing()
         Dim sDir As String = sNewFolder("eProcessGeneralSprValues=Missing.xlsx")
-        Dim objMain As New clsMain200
-        objMain.SetIniFileDir(sDir)
         Using answerer As New clsDialogAnswerer(DialogResult.Retry, DialogResult.Cancel)
-            objMain.PerformConversion()
+            objMainFor(sDir).PerformConversion()
             Assert.Equal({"Configuration Error", "Configuration Error"}, answerer.Captions)
         End Using
+        Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "Example.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub ASystemThatIsNotUpAsksToRetryAndCancelLoadsNothing()
+        Dim sDir As String = sNewFolder("eIcarusSystem=Estimator")
+        Environment.SetEnvironmentVariable("ICARUS_PROJECT_DIR", IO.Path.Combine(sDir, "NotThere"))
+        Using answerer As New clsDialogAnswerer(DialogResult.Retry, DialogResult.Cancel)
+            objMainFor(sDir).PerformConversion()
+            Assert.Equal({"Initialize Error", "Initialize Error"}, answerer.Captions)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A heading row without AreaName, a blank heading row, and a worksheet name that is not there.
+    ''' </summary>
+    <Theory>
+    <InlineData("eFirstRow=2")>
+    <InlineData("eFirstRow=20")>
+    <InlineData("eSprSheetName=Nope")>
+    Public Sub ASheetThatCannotBeReadIsReportedAndNothingIsLoaded(ByVal sSetting As String)
+        Dim sDir As String = sNewFolder(sSetting)
+        Using answerer As New clsDialogAnswerer(DialogResult.OK)
+            objMainFor(sDir).PerformConversion()
+            Assert.Equal({"Spreadsheet Error"}, answerer.Captions)
+        End Using
+        Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "ExcelDump.xml")))
+        Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "Example.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub AMissingXmlFileIsReported()
+        Dim sDir As String = sNewFolder()
+        Using answerer As New clsDialogAnswerer(DialogResult.OK)
+            objMainFor(sDir).LoadXMLFileToIcarus(IO.Path.Combine(sDir, "Missing.xml"))
+            Assert.Equal({"File Not Found"}, answerer.Captions)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnXmlDocumentWithoutTheRootIsLoggedAndNotLoaded()
+        Dim sDir As String = sNewFolder()
+        Dim doc As New Xml.XmlDocument
+        doc.LoadXml("<Other/>")
+        gsFolderContainingSheets = sDir
+        objMainFor(sDir).LoadXMLDocToIcarus(doc)
+        gsFolderContainingSheets = Nothing
+        Assert.Contains("<IcarusInputData> is not present", IO.File.ReadAllText(IO.Path.Combine(sDir, "SP3Derr.log")))
         Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "Example.xml")))
     End Sub
 

@@ -26,6 +26,17 @@ Friend Module modTestFolder
         Return sDir
     End Function
 
+    ''' <summary>
+    ''' Runs a job. A clean run asks nothing, so a question, such as whether to view the error
+    ''' log, is answered No and fails the test.
+    ''' </summary>
+    Sub RunWithoutQuestions(ByVal job As Action)
+        Using answerer As New clsDialogAnswerer(Windows.Forms.DialogResult.No)
+            job()
+            Xunit.Assert.Empty(answerer.Captions)
+        End Using
+    End Sub
+
     Function LoadXml(ByVal sFile As String) As XmlDocument
         LoadXml = New XmlDocument
         LoadXml.Load(sFile)
