@@ -62,7 +62,9 @@ Public Class MessageTests
         doc.LoadXml("<Other/>")
         gsFolderContainingSheets = sDir
         objMainFor(sDir).LoadXMLDocToIcarus(doc)
+        ' The load stops before the log is offered and released, so the next test starts a new one.
         gsFolderContainingSheets = Nothing
+        gLogFile = Nothing
         Assert.Contains("<IcarusInputData> is not present", IO.File.ReadAllText(IO.Path.Combine(sDir, "SP3Derr.log")))
         Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "Example.xml")))
     End Sub
