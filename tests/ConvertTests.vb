@@ -1,13 +1,10 @@
 Imports System.Xml
-Imports BririNo.SP3DIBack
 Imports Xunit
 
 Public Class ConvertTests
 
     Private Shared Function sConvert(ByVal sDir As String) As String
-        Dim objMain As New clsMain200
-        objMain.SetIniFileDir(sDir)
-        RunWithoutQuestions(Sub() objMain.Command_Initialize(Nothing))
+        RunWithoutQuestions(Sub() objMainFor(sDir).Command_Initialize(Nothing))
         Return IO.Path.Combine(sDir, "Example.xml")
     End Function
 
@@ -42,9 +39,7 @@ Public Class ConvertTests
         Dim sFile As String = IO.Path.Combine(sDir, "In.xml")
         IO.File.WriteAllText(sFile, "<IcarusInputData><Area Name=""A9""><EquipmentType Name=""DVT CYL""><Equipment CpItemDescription=""V-9"">" &
                              "<CpDiameter Units=""M"" AttributeType=""Value"">4</CpDiameter></Equipment></EquipmentType></Area></IcarusInputData>")
-        Dim objMain As New clsMain200
-        objMain.SetIniFileDir(sDir)
-        RunWithoutQuestions(Sub() objMain.LoadXMLFileToIcarus(sFile))
+        RunWithoutQuestions(Sub() objMainFor(sDir).LoadXMLFileToIcarus(sFile))
 
         Dim project As XmlDocument = LoadXml(IO.Path.Combine(sDir, "Example.xml"))
         Assert.Equal("4", project.SelectSingleNode("/Project/Object[@Name='A9']/Object[@Name='V-9']/Slot[@Name='CpDiameter'][@Units='M']/@Value").Value)
@@ -63,9 +58,7 @@ Public Class DumpTests
 
         Public Sub New()
             Dim sDir As String = sNewFolder()
-            Dim objMain As New clsMain200
-            objMain.SetIniFileDir(sDir)
-            RunWithoutQuestions(Sub() objMain.PerformConversion())
+            RunWithoutQuestions(Sub() objMainFor(sDir).PerformConversion())
             Doc = LoadXml(IO.Path.Combine(sDir, "ExcelDump.xml"))
         End Sub
     End Class

@@ -1,13 +1,7 @@
 Imports System.Windows.Forms
-Imports BririNo.SP3DIBack
 Imports Xunit
 
 Public Class MessageTests
-
-    Private Shared Function objMainFor(ByVal sDir As String) As clsMain200
-        objMainFor = New clsMain200
-        objMainFor.SetIniFileDir(sDir)
-    End Function
 
     <Fact>
     Public Sub AMissingWorkbookAsksToRetryAndCancelLoadsNothing()

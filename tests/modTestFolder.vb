@@ -37,6 +37,14 @@ Friend Module modTestFolder
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A clsMain200 as a host makes it, pointed at the configuration in sDir.
+    ''' </summary>
+    Function objMainFor(ByVal sDir As String) As SP3DIBack.clsMain200
+        objMainFor = New SP3DIBack.clsMain200
+        objMainFor.SetIniFileDir(sDir)
+    End Function
+
     Function LoadXml(ByVal sFile As String) As XmlDocument
         LoadXml = New XmlDocument
         LoadXml.Load(sFile)

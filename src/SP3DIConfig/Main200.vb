@@ -71,10 +71,8 @@ Public Class Main200
     ''' </summary>
     Private Function bGetValue(ByVal sSection As String, ByVal sKey As String, ByRef sValue As String) As Boolean
         Dim keys As Dictionary(Of String, String) = Nothing
-        sValue = ""
-        If Not mSections.TryGetValue(sSection, keys) Then Return False
-        If Not keys.TryGetValue(Trim(sKey), sValue) Then sValue = ""
-        Return keys.ContainsKey(Trim(sKey))
+        bGetValue = mSections.TryGetValue(sSection, keys) AndAlso keys.TryGetValue(Trim(sKey), sValue)
+        If Not bGetValue Then sValue = ""
     End Function
 
     Private Function sGetValue(ByVal sSection As String, ByVal sKey As String) As String

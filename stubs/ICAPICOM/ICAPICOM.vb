@@ -148,10 +148,7 @@ Public Class ICObject
     ''' <summary>
     ''' A slot's text.
     ''' </summary>
-    Public Property Item(ByVal sSlot As String) As String
-        Get
-            Return SlotNode(sSlot).GetAttribute("Value")
-        End Get
+    Public WriteOnly Property Item(ByVal sSlot As String) As String
         Set(ByVal sValue As String)
             SlotNode(sSlot).SetAttribute("Value", sValue)
         End Set
@@ -160,10 +157,7 @@ Public Class ICObject
     ''' <summary>
     ''' A slot's number, stored with the units as given.
     ''' </summary>
-    Public Property ValueWithConversion(ByVal sSlot As String, ByVal sUnits As String) As Double
-        Get
-            Return Double.Parse(SlotNode(sSlot).GetAttribute("Value"), Globalization.CultureInfo.InvariantCulture)
-        End Get
+    Public WriteOnly Property ValueWithConversion(ByVal sSlot As String, ByVal sUnits As String) As Double
         Set(ByVal dValue As Double)
             SlotNode(sSlot).SetAttribute("Value", dValue.ToString(Globalization.CultureInfo.InvariantCulture))
             SlotNode(sSlot).SetAttribute("Units", sUnits)
