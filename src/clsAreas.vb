@@ -567,7 +567,7 @@ errhandler:
             bIsProcessJustBody = True
             If msCurrentEquipmentTypeName = "" Then
                 msCurrentEquipmentTypeName = rRange.Worksheet.Range(gSP3DiConfig.sGetAttributeAtEnum( _
-                                                SP3DIConfig.Main200.eSaveNames.eStaticCompName)).Value.ToString
+                                                SP3DIConfig.Main200.eSaveNames.eStaticCompName)).Value
                 If msCurrentEquipmentTypeName = "" Then
                     Dim sError As String = ""
                     sError &= "In the config file, you have specified that the component type be taken"

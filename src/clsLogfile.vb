@@ -17,7 +17,7 @@ Friend Class clsLogfile
         Dim iFileNumber As Integer
         Dim sLogfileFolder As String
         iFileNumber = VB.FreeFile
-        If gsFolderContainingSheets Is Nothing Then
+        If gsFolderContainingSheets = "" Then
             Dim sAssemblyPath As String = New Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath
             sLogfileFolder = System.IO.Path.GetDirectoryName(sAssemblyPath)
             msFullLogFilePath = sLogfileFolder & "\" & sLogFileName

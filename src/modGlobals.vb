@@ -4,7 +4,6 @@ Imports System.Xml
 Module modGlobals
 
     Public gSP3DiConfigDir As String
-    ' Stays Nothing until it is set, since clsLogfile tests Is Nothing.
     Public gsFolderContainingSheets As String
     Public gSP3DiConfig As SP3DIConfig.Main200
     Public gobjXMLDoc As XmlDocument

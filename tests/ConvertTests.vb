@@ -34,15 +34,41 @@ Public Class ConvertTests
     End Sub
 
     <Fact>
+    Public Sub ASecondConversionThroughTheSameObjectWritesTheSameDump()
+        Dim sDir As String = sNewFolder()
+        Dim objMain As SP3DIBack.clsMain200 = objMainFor(sDir)
+        Dim sDump As String = IO.Path.Combine(sDir, "ExcelDump.xml")
+        RunWithoutQuestions(Sub() objMain.PerformConversion())
+        Dim sFirst As String = IO.File.ReadAllText(sDump)
+        IO.File.Delete(sDump)
+        RunWithoutQuestions(Sub() objMain.PerformConversion())
+        Assert.Equal(sFirst, IO.File.ReadAllText(sDump))
+    End Sub
+
+    ''' <summary>
+    ''' A set bulk class gets an entry for each item number; an unknown bulk type is only logged.
+    ''' </summary>
+    <Fact>
     Public Sub LoadXmlFileLoadsTheProject()
         Dim sDir As String = sNewFolder()
         Dim sFile As String = IO.Path.Combine(sDir, "In.xml")
         IO.File.WriteAllText(sFile, "<IcarusInputData><Area Name=""A9""><EquipmentType Name=""DVT CYL""><Equipment CpItemDescription=""V-9"">" &
-                             "<CpDiameter Units=""M"" AttributeType=""Value"">4</CpDiameter></Equipment></EquipmentType></Area></IcarusInputData>")
-        RunWithoutQuestions(Sub() objMainFor(sDir).LoadXMLFileToIcarus(sFile))
+                             "<CpDiameter Units=""M"" AttributeType=""Value"">4</CpDiameter>" &
+                             "<InstallationBulkType Name=""icClassInstallBulkSetAddition""><InstallationBulkItemNumber Name=""1""/><InstallationBulkItemNumber Name=""2""/></InstallationBulkType>" &
+                             "<InstallationBulkType Name=""icClassNoSuchBulk""><InstallationBulkItemNumber Name=""1""/></InstallationBulkType>" &
+                             "</Equipment></EquipmentType></Area></IcarusInputData>")
+        gsFolderContainingSheets = sDir
+        Using answerer As New clsDialogAnswerer(Windows.Forms.DialogResult.No)
+            objMainFor(sDir).LoadXMLFileToIcarus(sFile)
+            Assert.Single(answerer.Captions)
+        End Using
+        gsFolderContainingSheets = Nothing
 
-        Dim project As XmlDocument = LoadXml(IO.Path.Combine(sDir, "Example.xml"))
-        Assert.Equal("4", project.SelectSingleNode("/Project/Object[@Name='A9']/Object[@Name='V-9']/Slot[@Name='CpDiameter'][@Units='M']/@Value").Value)
+        Dim equipment As XmlNode = LoadXml(IO.Path.Combine(sDir, "Example.xml")).SelectSingleNode("/Project/Object[@Name='A9']/Object[@Name='V-9']")
+        Assert.Equal("4", equipment.SelectSingleNode("Slot[@Name='CpDiameter'][@Units='M']/@Value").Value)
+        Assert.Equal({"icClassInstallBulkSetAddition"}, equipment.SelectNodes("Object/@Class").Cast(Of XmlNode).Select(Function(n) n.Value))
+        Assert.Equal({"1", "2"}, equipment.SelectNodes("Object/Entry/@Name").Cast(Of XmlNode).Select(Function(n) n.Value))
+        Assert.Contains("""icClassNoSuchBulk"" However this is not a valid bulk enum", IO.File.ReadAllText(IO.Path.Combine(sDir, "SP3Derr.log")))
     End Sub
 
 End Class

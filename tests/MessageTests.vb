@@ -24,14 +24,16 @@ Public Class MessageTests
     End Sub
 
     ''' <summary>
-    ''' A heading row without AreaName, a blank heading row, and a worksheet name that is not there.
+    ''' A heading row without AreaName, a blank heading row, a worksheet name that is not there,
+    ''' and a blank static component cell.
     ''' </summary>
     <Theory>
     <InlineData("eFirstRow=2")>
     <InlineData("eFirstRow=20")>
     <InlineData("eSprSheetName=Nope")>
-    Public Sub ASheetThatCannotBeReadIsReportedAndNothingIsLoaded(ByVal sSetting As String)
-        Dim sDir As String = sNewFolder(sSetting)
+    <InlineData("eUseStaticCompName=True", "eStaticCompName=$J$1")>
+    Public Sub ASheetThatCannotBeReadIsReportedAndNothingIsLoaded(ParamArray sSettings() As String)
+        Dim sDir As String = sNewFolder(sSettings)
         Using answerer As New clsDialogAnswerer(DialogResult.OK)
             objMainFor(sDir).PerformConversion()
             Assert.Equal({"Spreadsheet Error"}, answerer.Captions)
@@ -61,6 +63,23 @@ Public Class MessageTests
         gLogFile = Nothing
         Assert.Contains("<IcarusInputData> is not present", IO.File.ReadAllText(IO.Path.Combine(sDir, "SP3Derr.log")))
         Assert.False(IO.File.Exists(IO.Path.Combine(sDir, "Example.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub AfterACommandTheLogIsWrittenBesideTheAssembly()
+        Dim sDir As String = sNewFolder()
+        Dim objMain As SP3DIBack.clsMain200 = objMainFor(sDir)
+        RunWithoutQuestions(Sub() objMain.Command_Initialize(Nothing))
+        Dim doc As New Xml.XmlDocument
+        doc.LoadXml("<Other/>")
+        objMain.LoadXMLDocToIcarus(doc)
+        gLogFile = Nothing
+        Dim sLog As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SP3Derr.log")
+        Try
+            Assert.Contains("<IcarusInputData> is not present", IO.File.ReadAllText(sLog))
+        Finally
+            IO.File.Delete(sLog)
+        End Try
     End Sub
 
 End Class

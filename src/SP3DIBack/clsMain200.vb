@@ -846,9 +846,11 @@ Continue_Loop:
                     End If
                     FileName = gsFolderContainingSheets & "\" & FileName
 
-                    ' Created once, so every workbook appends under a single IcarusInputData root.
+                    ' Created once for each conversion, with a new clsAreas, so every workbook appends
+                    ' under a single IcarusInputData root.
                     If bFirst Then
                         bFirst = False
+                        mAreas = New clsAreas
                         gobjXMLDoc = New Xml.XmlDocument
                         With gobjXMLDoc
                             .PreserveWhitespace = True
@@ -948,8 +950,8 @@ Continue_Loop:
         Dim bAllOK As Boolean
 
         bAllOK = False
-        ' Created once and kept, so every sheet from every workbook accumulates into the same
-        ' clsAreas.
+        ' ConvertExcelToXML makes a new one with each conversion's document, so every sheet from
+        ' every workbook of that conversion accumulates into the same clsAreas.
         If mAreas Is Nothing Then mAreas = New clsAreas
         If Not mAreas.ProcessSheet(rFirstAtt, bProcessingPipeFittings) Then
         Else
