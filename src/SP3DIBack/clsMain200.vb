@@ -950,9 +950,8 @@ Continue_Loop:
         Dim bAllOK As Boolean
 
         bAllOK = False
-        ' ConvertExcelToXML makes a new one with each conversion's document, so every sheet from
+        ' ConvertExcelToXML makes mAreas new with each conversion's document, so every sheet from
         ' every workbook of that conversion accumulates into the same clsAreas.
-        If mAreas Is Nothing Then mAreas = New clsAreas
         If Not mAreas.ProcessSheet(rFirstAtt, bProcessingPipeFittings) Then
         Else
             bAllOK = True
