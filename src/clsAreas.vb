@@ -463,10 +463,10 @@ errhandler:
                 If sAttributeName <> "" Then
                     'check to see if this node already exists,
                     'if it does, just add 
-                    ComponentNode = ParentNode.SelectSingleNode(".//" & sAttributeName)
+                    ComponentNode = ParentNode.SelectSingleNode("./" & sAttributeName)
                     Dim bAddChildNode As Boolean
-                    ' The search above uses ".//", so a node of this name at any depth under
-                    ' ParentNode is updated in place instead of a sibling being added.
+                    ' Only a child of ParentNode is updated in place, so an attribute of the same
+                    ' name inside a bulk item below it is left alone.
                     If ComponentNode Is Nothing Then
                         ComponentNode = gobjXMLDoc.CreateElement(sAttributeName)
                         bAddChildNode = True
@@ -604,6 +604,7 @@ errhandler:
                         sError &= "The component name is not correctly specified"
                         sError &= vbCr & "Please correct this before continuing"
                         MessageBox.Show(sError, "Spreadsheet Error", MessageBoxButtons.OK, MessageBoxIcon.Stop)
+                        Exit Function
                     End If
                 End If
             End If
@@ -655,17 +656,15 @@ errhandler:
                 'there is no installation bulk type column
                 bIsAttributeLine = True
             Else
-                ' A blank cell's Value is Nothing, so ToString throws. That case is treated as an
-                ' attribute line.
+                ' A blank cell's Value is Nothing, which equals "". A row whose bulk type and item
+                ' number are both blank is an attribute line.
                 Try
                     If ((rRange.Offset(iColumnOffset, mAreaIndexes(eIndexes.eIndexToInstallationBulkType).iAreaIndex).Value = "") _
                       And _
-                      (rRange.Offset(iColumnOffset, mAreaIndexes(eIndexes.eIndexToInstallationBulkItemNumber).iAreaIndex).Value.ToString = "")) Then
+                      (CStr(rRange.Offset(iColumnOffset, mAreaIndexes(eIndexes.eIndexToInstallationBulkItemNumber).iAreaIndex).Value) = "")) Then
                         bIsAttributeLine = True
                     End If
                 Catch ex As NullReferenceException
-                    'This occurs if either the column entered in the
-                    'is blank - or contains a blank - this is acceptable
                     bIsAttributeLine = True
                 End Try
 

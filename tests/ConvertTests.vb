@@ -130,11 +130,17 @@ Public Class DumpTests
         Assert.Equal("<ArAreaLength Units=""M"" AttributeType=""Value"">100</ArAreaLength><ArAreaType AttributeType=""Text"">OPEN</ArAreaType>", attributes.InnerXml)
     End Sub
 
+    ''' <summary>
+    ''' A blank item number keeps the one above, and a later attribute row leaves the items alone.
+    ''' </summary>
     <Fact>
     Public Sub ABulkRowBecomesAnItemWithItsAttributes()
         Dim item As XmlNode = Equipment("Area1", "DVT CYL", "V-101").SelectSingleNode("InstallationBulkType[@Name='icClassInstallBulkPaint']/InstallationBulkItemNumber[@Name='1']")
         Assert.Equal("0.5", item.SelectSingleNode("CpDiameter").InnerText)
         Assert.Equal("2.5", Equipment("Area1", "DVT CYL", "V-101").SelectSingleNode("CpDiameter").InnerText)
+        Assert.Equal("0.7", Equipment("Area1", "DVT CYL", "V-101").SelectSingleNode("InstallationBulkType[@Name='icClassInstallBulkInsulation']/InstallationBulkItemNumber[@Name='1']/CpDiameter").InnerText)
+        Dim node As XmlNode = Equipment("Area2", "DVT CYL", "V-301")
+        Assert.Equal({"4", "3"}, {"CpDiameter", "InstallationBulkType/InstallationBulkItemNumber/CpDiameter"}.Select(Function(s) node.SelectSingleNode(s).InnerText))
     End Sub
 
     <Fact>

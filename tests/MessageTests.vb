@@ -25,13 +25,14 @@ Public Class MessageTests
 
     ''' <summary>
     ''' A heading row without AreaName, a blank heading row, a worksheet name that is not there,
-    ''' and a blank static component cell.
+    ''' a blank static component cell and a first data row without a component type.
     ''' </summary>
     <Theory>
     <InlineData("eFirstRow=2")>
     <InlineData("eFirstRow=20")>
     <InlineData("eSprSheetName=Nope")>
     <InlineData("eUseStaticCompName=True", "eStaticCompName=$J$1")>
+    <InlineData("eEquipmentTypeName=5")>
     Public Sub ASheetThatCannotBeReadIsReportedAndNothingIsLoaded(ParamArray sSettings() As String)
         Dim sDir As String = sNewFolder(sSettings)
         Using answerer As New clsDialogAnswerer(DialogResult.OK)

@@ -673,6 +673,7 @@ Public Class clsMain200
                 If sCurrentProduct <> currentproduct And currentproduct <> "" Then
                     rkey.SetValue("Current Product", currentproduct)
                 End If
+                rkey.Close()
                 rkey = Nothing
             End If
 
@@ -901,6 +902,7 @@ Continue_Loop:
                             If sh Is Nothing Then
                                 sMessage = "The spreadsheet: " & FileName & vbCr & "does not have any worksheets defined. " & vbCr & "Please correct the spreadsheet"
                                 MessageBox.Show(sMessage, "Spreadsheet Error", MessageBoxButtons.OK, MessageBoxIcon.Stop)
+                                Excel_app.Quit()
                                 Return False
                             End If
                         Else
@@ -910,6 +912,7 @@ Continue_Loop:
                             If sh Is Nothing Then
                                 sMessage = "The spreadsheet: " & FileName & vbCr & "does not have a worksheet called: " & sName & vbCr & "either change the configuration file, or correct the spreadsheet"
                                 MessageBox.Show(sMessage, "Spreadsheet Error", MessageBoxButtons.OK, MessageBoxIcon.Stop)
+                                Excel_app.Quit()
                                 Return False
                             End If
                         End If
