@@ -366,35 +366,35 @@ Public Class clsMain200
     Private Function lGetIcObjectTypeFromText(ByRef sName As String) As Integer
         Select Case sName
             Case "icClassInstallBulkAddition" 'icClassBulkItemOneValue
-                lGetIcObjectTypeFromText = 7115 'icClassInstallBulkAddition
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkAddition
             Case "icClassInstallBulkSetAddition" 'icClassBulkItemSetMultipleValues
-                lGetIcObjectTypeFromText = 7305 'icClassInstallBulkSetAddition
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkSetAddition
             Case "icClassInstallBulkAdjustment"
-                lGetIcObjectTypeFromText = 7105 'icClassInstallBulkAdjustment
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkAdjustment
             Case "icClassInstallBulkCivil"
-                lGetIcObjectTypeFromText = 7155 'icClassInstallBulkCivil
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkCivil
             Case "icClassInstallBulkDuct"
-                lGetIcObjectTypeFromText = 7145 'icClassInstallBulkDuct
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkDuct
             Case "icClassInstallBulkSetDuct"
-                lGetIcObjectTypeFromText = 7325 'icClassInstallBulkSetDuct
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkSetDuct
             Case "icClassInstallBulkElectrical"
-                lGetIcObjectTypeFromText = 7185 'icClassInstallBulkElectrical
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkElectrical
             Case "icClassInstallBulkInstrumentation"
-                lGetIcObjectTypeFromText = 7175 'icClassInstallBulkInstrumentation
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkInstrumentation
             Case "icClassInstallBulkSetInstrumentation"
-                lGetIcObjectTypeFromText = 7335 'icClassInstallBulkSetInstrumentation
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkSetInstrumentation
             Case "icClassInstallBulkInsulation"
-                lGetIcObjectTypeFromText = 7195 'icClassInstallBulkInsulation
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkInsulation
             Case "icClassInstallBulkPaint"
-                lGetIcObjectTypeFromText = 7205 'icClassInstallBulkPaint
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkPaint
             Case "icClassInstallBulkPipeGeneral"
-                lGetIcObjectTypeFromText = 7125 'icClassInstallBulkPipeGeneral
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkPipeGeneral
             Case "icClassInstallBulkPipeItem"  'icClassBulkItemPipeBasket
-                lGetIcObjectTypeFromText = 7135 'icClassInstallBulkPipeItem
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkPipeItem
             Case "icClassInstallBulkSetPipeItem"
-                lGetIcObjectTypeFromText = 7315 'icClassInstallBulkSetPipeItem
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkSetPipeItem
             Case "icClassInstallBulkSteel"
-                lGetIcObjectTypeFromText = 7165 'icClassInstallBulkSteel
+                lGetIcObjectTypeFromText = ICAPICOM.icObjectClassType.icClassInstallBulkSteel
             Case Else 'Invalid Type
                 lGetIcObjectTypeFromText = -1
         End Select
