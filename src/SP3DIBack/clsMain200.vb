@@ -461,9 +461,9 @@ Public Class clsMain200
     ''' Walks one XML level and recurses: area nodes are opened or created under the project, their
     ''' equipment-type children only register a type in mEquipmentTypes, and the equipment below
     ''' each type is opened or created under the area. The area object travels down as
-    ''' Object_Renamed, and the type name as sEquipmentType.
+    ''' AreaObj, and the type name as sEquipmentType.
     ''' </summary>
-    Private Function ProcessSomething(ByRef DomNode As System.Xml.XmlNode, ByRef ProcessObjectType As eProcessObjectType, Optional ByRef Proj As ICAPICOM.Project = Nothing, Optional ByRef sEquipmentType As String = "", Optional ByRef Object_Renamed As ICObject = Nothing)
+    Private Function ProcessChildNodes(ByRef DomNode As System.Xml.XmlNode, ByRef ProcessObjectType As eProcessObjectType, Optional ByRef Proj As ICAPICOM.Project = Nothing, Optional ByRef sEquipmentType As String = "", Optional ByRef AreaObj As ICObject = Nothing)
         Dim node As System.Xml.XmlNode
         Dim sName As String
 
@@ -479,7 +479,6 @@ Public Class clsMain200
         Dim OtherAttributesOK As Boolean
 
         Dim TagName As System.Xml.XmlNode
-        Dim sText As String
 
         'First lets find the Design Conditions
         For Each node In DomNode.ChildNodes
@@ -528,7 +527,7 @@ Public Class clsMain200
                         Case eProcessObjectType.eProcessArea
                             bOK = (IcarusObj.Open(sName, ICAPICOM.icObjectClassType.icClassProjectArea, Proj) <> 0)
                         Case eProcessObjectType.eProcessEquipment
-                            bOK = (IcarusObj.Open(sName, ICAPICOM.icObjectClassType.icClassProjectComponent, Object_Renamed, sEquipmentType) <> 0)
+                            bOK = (IcarusObj.Open(sName, ICAPICOM.icObjectClassType.icClassProjectComponent, AreaObj, sEquipmentType) <> 0)
                     End Select
 
 
@@ -545,7 +544,7 @@ Public Class clsMain200
                                     gLogFile.sWriteMessage(sBigErrorText)
                                 End If
                             Case eProcessObjectType.eProcessEquipment
-                                bOK = (IcarusObj.Create(sName, ICAPICOM.icObjectClassType.icClassProjectComponent, Object_Renamed, sEquipmentType) <> 0)
+                                bOK = (IcarusObj.Create(sName, ICAPICOM.icObjectClassType.icClassProjectComponent, AreaObj, sEquipmentType) <> 0)
                                 If Not bOK Then
                                     sBigErrorText = "Tried to Create Equipment " & sName & " in Icarus but this failed"
                                     gLogFile.sWriteMessage(sBigErrorText)
@@ -582,9 +581,8 @@ Public Class clsMain200
                                 If StrComp(gSP3DiConfig.sGetAttributeAtEnum(SP3DIConfig.Main200.eSaveNames.eUseTagAsDescr), "False", CompareMethod.Text) <> 0 And TagName IsNot Nothing Then
                                     'Tag name.  need to get rid of the names of the parents, not going to do this yet though
                                     'Make sure to set the innertext and see if it works.  If not error message is okay
-                                    sText = TagName.InnerText
                                     'The name is the Tagname
-                                    AddSlotInfoText(IcarusObj, "CpItemDescription", sText)
+                                    AddSlotInfoText(IcarusObj, "CpItemDescription", TagName.InnerText)
 
                                     TagName = Nothing
                                 Else
@@ -607,9 +605,9 @@ Public Class clsMain200
                     Case eProcessObjectType.eProcessArea
                         ' IcarusObj is the area just opened or created, and it becomes the parent
                         ' of the equipment.
-                        ProcessSomething(node, eProcessObjectType.eProcessEquipmentTypes, , , IcarusObj)
+                        ProcessChildNodes(node, eProcessObjectType.eProcessEquipmentTypes, , , IcarusObj)
                     Case eProcessObjectType.eProcessEquipmentTypes
-                        ProcessSomething(node, eProcessObjectType.eProcessEquipment, , sName, Object_Renamed)
+                        ProcessChildNodes(node, eProcessObjectType.eProcessEquipment, , sName, AreaObj)
                     Case eProcessObjectType.eProcessEquipment
                         Call ProcessSingleEquipment(node, IcarusObj)
                         IcarusObj.Commit()
@@ -626,17 +624,17 @@ Public Class clsMain200
     ''' Counts every element below ParentNode, but not ParentNode itself, to size the status bar.
     ''' For example, one area with 2 types of 3 equipment each gives 1 + 2 + 6 = 9.
     ''' </summary>
-    Private Function lGetNumbeNodes(ByRef ParentNode As System.Xml.XmlNode) As Integer
+    Private Function lGetNumberOfNodes(ByRef ParentNode As System.Xml.XmlNode) As Integer
         Dim lVal As Integer
         Dim DomNode As System.Xml.XmlNode
 
         For Each DomNode In ParentNode.ChildNodes
             If DomNode.NodeType = System.Xml.XmlNodeType.Element Then
-                lVal = lVal + 1 + lGetNumbeNodes(DomNode)
+                lVal = lVal + 1 + lGetNumberOfNodes(DomNode)
             End If
         Next Domnode
 
-        lGetNumbeNodes = lVal
+        lGetNumberOfNodes = lVal
     End Function
 
     ''' <summary>
@@ -743,11 +741,11 @@ Public Class clsMain200
             If IDXProject.Open(IDXSystem, sProjectName, sProjectPassword) <> 0 Then
                 ' Units are loaded before any ValueWithConversion call made during processing.
                 Call IDXProject.LoadUnits()
-                lTotalNumNodes = lGetNumbeNodes(gElementNode)
+                lTotalNumNodes = lGetNumberOfNodes(gElementNode)
                 gStatusBar.Initialize(lTotalNumNodes, "Loading XML data into Icarus")
                 gStatusBar.Show()
 
-                Call ProcessSomething(gElementNode, eProcessObjectType.eProcessArea, IDXProject)
+                Call ProcessChildNodes(gElementNode, eProcessObjectType.eProcessArea, IDXProject)
                 gStatusBar.bAllowUnload = True
 
                 gStatusBar.Close()
@@ -881,7 +879,7 @@ Continue_Loop:
                             If StrComp(Left(sh.Name, 1), "$", CompareMethod.Binary) <> 0 Then
                                 'Skip the first Where Clause
                                 Range = sh.Cells(lFirstRow, 1)
-                                bAllOK = PopulateSheetCache(Range, IIf(SheetType = SP3DIConfig.Main200.eGetSheetType.eProcessPipeFittingValues, True, False))
+                                bAllOK = PopulateSheetCache(Range, SheetType = SP3DIConfig.Main200.eGetSheetType.eProcessPipeFittingValues)
                                 Range = Nothing
                                 sh = Nothing
 
@@ -918,7 +916,7 @@ Continue_Loop:
                         End If
 
                         Range = sh.Cells(lFirstRow, 1)
-                        bAllOK = PopulateSheetCache(Range, IIf(SheetType = SP3DIConfig.Main200.eGetSheetType.eProcessPipeFittingValues, True, False))
+                        bAllOK = PopulateSheetCache(Range, SheetType = SP3DIConfig.Main200.eGetSheetType.eProcessPipeFittingValues)
 
                         Range = Nothing
                         sh = Nothing
