@@ -54,18 +54,17 @@ Friend Class clsAreas
 
         Add.objItemSection = gobjXMLDoc.CreateElement("Area")
 
-        Dim objAreaSection As XmlNode = Add.objItemSection
-        AddAttribute(objAreaSection, "Name", sAreaName)
+        AddAttribute(Add.objItemSection, "Name", sAreaName)
         gElementNode.AppendChild(Add.objItemSection)
 
         Dim objAreaAttributeNode As XmlNode = gobjXMLDoc.CreateElement("AreaAttributes")
-        Dim objAssemblyAttributeNode As XmlNode = CType(Add.objItemSection, XmlNode).AppendChild(objAreaAttributeNode)
+        Add.objItemSection.AppendChild(objAreaAttributeNode)
         'now do we permit areas to have length, width or type?
 
         'add these attributes - ArAreaLength, ArAreaWidth, ArAreaType
-        AddAreaAttributesToNode("ArAreaLength", objAssemblyAttributeNode)
-        AddAreaAttributesToNode("ArAreaWidth", objAssemblyAttributeNode)
-        AddAreaAttributesToNode("ArAreaType", objAssemblyAttributeNode)
+        AddAreaAttributesToNode("ArAreaLength", objAreaAttributeNode)
+        AddAreaAttributesToNode("ArAreaWidth", objAreaAttributeNode)
+        AddAreaAttributesToNode("ArAreaType", objAreaAttributeNode)
 
 exit_function:
 
@@ -142,17 +141,17 @@ errhandler:
 
     End Function
     Private Sub GetHeadingInfoFromSheet(ByRef rRange As Excel.Range)
-        Dim iRowOffset As Integer
+        Dim iColumnOffset As Integer
         Dim iTitleRowOffset As Integer
         Dim iUnitsRowOffset As Integer
         Dim sTmp As String
         Dim sInternalName As String
         Dim sPossibleAttributeType As String
-        Dim vTempAreaName As Object = New Object() {"AreaName", "ComponentType", "InstallationBulkType", "InstallationBulkItemNumber"}
+        Dim vFixedHeaderNames As Object = New Object() {"AreaName", "ComponentType", "InstallationBulkType", "InstallationBulkItemNumber"}
 
         Dim iMaxIndex As Integer = -1
         On Error Resume Next
-        iMaxIndex = UBound(vTempAreaName)
+        iMaxIndex = UBound(vFixedHeaderNames)
         On Error GoTo 0
 
         If iMaxIndex < 0 Then Exit Sub
@@ -162,7 +161,7 @@ errhandler:
         For i As Integer = 0 To iMaxIndex
             With mAreaIndexes(i)
                 .iAreaIndex = miUnknownIndex
-                .sHeaderName = vTempAreaName(i)
+                .sHeaderName = vFixedHeaderNames(i)
             End With
         Next i
 
@@ -175,15 +174,14 @@ errhandler:
         sTmp = ""
         sInternalName = ""
         sPossibleAttributeType = ""
-        ' Offset's first argument is rows, so this walks up to 101 cells along the heading row.
-        ' The stored offset is later used as a column offset.
-        For iRowOffset = 0 To 100 '100 Attributes = enough, too many and we'll never find the first object
-            sTmp = rRange.Offset(0, iRowOffset).Value
+        ' This walks up to 101 cells along the heading row.
+        For iColumnOffset = 0 To 100 '100 Attributes = enough, too many and we'll never find the first object
+            sTmp = rRange.Offset(0, iColumnOffset).Value
             If Trim(sTmp) = "" Then
                 'this should represent the part number space.
             ElseIf bIsEntryAnInvalidOne(sTmp) Then
                 'ignore this column
-            ElseIf bIsEntryAnAreaColumn(sTmp, iRowOffset) Then
+            ElseIf bIsEntryAnAreaColumn(sTmp, iColumnOffset) Then
                 'ignore this column
             Else
                 miMaxHeadings += 1
@@ -206,8 +204,8 @@ errhandler:
                     End If
                     ' A configured offset of 0 means there is no title or units row, since offset
                     ' 0 is the heading row itself.
-                    .sName = IIf(iTitleRowOffset = 0, "", rRange.Offset(iTitleRowOffset, iRowOffset).Value)
-                    .sUnits = IIf(iUnitsRowOffset = 0, "", Trim(rRange.Offset(iUnitsRowOffset, iRowOffset).Value))
+                    .sName = IIf(iTitleRowOffset = 0, "", rRange.Offset(iTitleRowOffset, iColumnOffset).Value)
+                    .sUnits = IIf(iUnitsRowOffset = 0, "", Trim(rRange.Offset(iUnitsRowOffset, iColumnOffset).Value))
                     If StrComp(.sName, "CpItemDescription", vbTextCompare) = 0 Then
                         iIndexToItemDescription = miMaxHeadings
                     End If
@@ -224,7 +222,7 @@ errhandler:
                     Else
                         .AttributeType = IIf(.sUnits = "", eAttributeType.eText, eAttributeType.eNotText)
                     End If
-                    .iOffsetToAttribute = iRowOffset
+                    .iOffsetToAttribute = iColumnOffset
                     .bAttributeHasEnumMapping = gSP3DiConfig.bDoesAttributeHaveEnumMapping(sTmp)
 
                     .SpecialAttributeType = eSpecialAttributeType.eNotSpecial
@@ -254,12 +252,12 @@ errhandler:
     ''' A blank sPossibleNewName keeps the previous value, so a blank cell inherits the name from
     ''' the row above. The result is False only while no name has been seen yet.
     ''' </summary>
-    Private Function bGetValidName(ByVal sPossibleNewName As String, ByRef sCurrentAreaName As String) As Boolean
+    Private Function bGetValidName(ByVal sPossibleNewName As String, ByRef sCurrentName As String) As Boolean
         'returns true if 
-        'sCurrentAreaName does not = ""
-        If sPossibleNewName <> "" Then sCurrentAreaName = sPossibleNewName
+        'sCurrentName does not = ""
+        If sPossibleNewName <> "" Then sCurrentName = sPossibleNewName
 
-        Return IIf(sCurrentAreaName = "", False, True)
+        Return sCurrentName <> ""
 
     End Function
 
@@ -521,7 +519,7 @@ errhandler:
     End Function
     Public Function ProcessSheet(ByRef rRange As Excel.Range, Optional ByRef bProcessingPipeFittings As Boolean = False) As Boolean
 
-        Dim iColumnOffset As Integer
+        Dim iRowOffset As Integer
         Dim SPMaterialArr() As String
         Dim bHasAttributes As Boolean
         Dim Node As XmlNode
@@ -529,7 +527,7 @@ errhandler:
         Dim TypeBulkNode As XmlNode
         Dim bIsAlreadyThere As Boolean
         Dim sTempArea As String
-        Dim sCurrentAreaName As String
+        Dim sCurrentItemDescription As String
         Dim sTempIBType As String
         Dim sTempIBTypeNum As String
         Dim bIsProcessJustBody As Boolean
@@ -549,9 +547,9 @@ errhandler:
         End If
 
         sTempArea = ""
-        ' This config value is the row offset of the first data row; iColumnOffset moves down one
+        ' This config value is the row offset of the first data row; iRowOffset moves down one
         ' row per pass.
-        iColumnOffset = iGetValEnumFromConfig(SP3DIConfig.Main200.eSaveNames.eEquipmentTypeName)
+        iRowOffset = iGetValEnumFromConfig(SP3DIConfig.Main200.eSaveNames.eEquipmentTypeName)
 
         ' When processing pipe fittings, the equipment type from the previous call is kept.
         If Not bProcessingPipeFittings Then msCurrentEquipmentTypeName = ""
@@ -559,7 +557,7 @@ errhandler:
         Node = Nothing
         sTempIBType = ""
         sTempIBTypeNum = ""
-        sCurrentAreaName = ""
+        sCurrentItemDescription = ""
         bIsProcessJustBody = False
         ' With a static component name, the name is read once from the configured cell and the
         ' equipment type column is never read.
@@ -587,7 +585,7 @@ errhandler:
 
             If bValidOffset(eIndexes.eIndexToArea) = False Then Exit Function
             ' A blank area cell inherits the area from the row above.
-            If Not bGetValidName(rRange.Offset(iColumnOffset, mAreaIndexes(eIndexes.eIndexToArea).iAreaIndex).Value, sTempArea) Then
+            If Not bGetValidName(rRange.Offset(iRowOffset, mAreaIndexes(eIndexes.eIndexToArea).iAreaIndex).Value, sTempArea) Then
                 Exit Do
             End If
 
@@ -598,7 +596,7 @@ errhandler:
             If Not bProcessingPipeFittings Then
                 If bIsProcessJustBody = False Then
                     If bValidOffset(eIndexes.eIndexToEquipmentType) = False Then Exit Function
-                    If Not bGetValidName(rRange.Offset(iColumnOffset, mAreaIndexes(eIndexes.eIndexToEquipmentType).iAreaIndex).Value, msCurrentEquipmentTypeName) Then
+                    If Not bGetValidName(rRange.Offset(iRowOffset, mAreaIndexes(eIndexes.eIndexToEquipmentType).iAreaIndex).Value, msCurrentEquipmentTypeName) Then
                         'This is a problem
                         Dim sError As String = ""
                         sError &= "The component name is not correctly specified"
@@ -613,7 +611,7 @@ errhandler:
 
             bHasAttributes = False
             For i As Integer = 0 To miMaxHeadings
-                sTempValue = rRange.Offset(iColumnOffset, mAttributeHeadings(i).iOffsetToAttribute).Value
+                sTempValue = rRange.Offset(iRowOffset, mAttributeHeadings(i).iOffsetToAttribute).Value
                 sTempValue = Trim(sTempValue)
                 If mAttributeHeadings(i).bAttributeHasEnumMapping Then
                     If gSP3DiConfig.bConvertEnum(mAttributeHeadings(i).sSPAttributeName, sTempValue, sConvertedEnum) Then
@@ -635,9 +633,8 @@ errhandler:
                 Exit Do
             End If
 
-            ' sCurrentAreaName holds the item description here. A blank cell inherits the previous
-            ' row's description.
-            If Not bGetValidName(SPMaterialArr(iIndexToItemDescription), sCurrentAreaName) Then
+            ' A blank item description cell inherits the previous row's description.
+            If Not bGetValidName(SPMaterialArr(iIndexToItemDescription), sCurrentItemDescription) Then
                 Exit Do
             End If
 
@@ -646,7 +643,7 @@ errhandler:
 
             bIsAlreadyThere = bDoesNodeAlreadyExist(EquipNode.objItemSection, _
                                                     "CpItemDescription", _
-                                                    sCurrentAreaName, _
+                                                    sCurrentItemDescription, _
                                                     Node)
 
             ' A row with no bulk type and no bulk item number only adds attributes to the
@@ -659,9 +656,9 @@ errhandler:
                 ' A blank cell's Value is Nothing, which equals "". A row whose bulk type and item
                 ' number are both blank is an attribute line.
                 Try
-                    If ((rRange.Offset(iColumnOffset, mAreaIndexes(eIndexes.eIndexToInstallationBulkType).iAreaIndex).Value = "") _
+                    If ((rRange.Offset(iRowOffset, mAreaIndexes(eIndexes.eIndexToInstallationBulkType).iAreaIndex).Value = "") _
                       And _
-                      (CStr(rRange.Offset(iColumnOffset, mAreaIndexes(eIndexes.eIndexToInstallationBulkItemNumber).iAreaIndex).Value) = "")) Then
+                      (CStr(rRange.Offset(iRowOffset, mAreaIndexes(eIndexes.eIndexToInstallationBulkItemNumber).iAreaIndex).Value) = "")) Then
                         bIsAttributeLine = True
                     End If
                 Catch ex As NullReferenceException
@@ -673,27 +670,27 @@ errhandler:
             If bIsAttributeLine Then
                 If Not bIsAlreadyThere Then
                     TypeNode = AddNode("Equipment", "", EquipNode.objItemSection)
-                    AddAttribute(TypeNode, "CpItemDescription", sCurrentAreaName)
+                    AddAttribute(TypeNode, "CpItemDescription", sCurrentItemDescription)
                 Else
                     ' Rows repeating a description merge into the same Equipment element.
                     TypeNode = Node
                 End If
                 'This line has only attributes.
-                AddAttributesToNode(TypeNode, SPMaterialArr, sCurrentAreaName)
+                AddAttributesToNode(TypeNode, SPMaterialArr, sCurrentItemDescription)
             Else
                 'we are getting somewhere here - and so we can process the attributes
-                If Not bGetValidName(rRange.Offset(iColumnOffset, mAreaIndexes(eIndexes.eIndexToInstallationBulkType).iAreaIndex).Value, sTempIBType) Then
+                If Not bGetValidName(rRange.Offset(iRowOffset, mAreaIndexes(eIndexes.eIndexToInstallationBulkType).iAreaIndex).Value, sTempIBType) Then
                     ' A bulk row with no bulk type or item number, even an inherited one, is
                     ' skipped.
                     GoTo continue_Processing
                 End If
-                If Not bGetValidName(rRange.Offset(iColumnOffset, mAreaIndexes(eIndexes.eIndexToInstallationBulkItemNumber).iAreaIndex).Value, sTempIBTypeNum) Then
+                If Not bGetValidName(rRange.Offset(iRowOffset, mAreaIndexes(eIndexes.eIndexToInstallationBulkItemNumber).iAreaIndex).Value, sTempIBTypeNum) Then
                     GoTo continue_Processing
                 End If
 
                 If Not bIsAlreadyThere Then
                     TypeNode = AddNode("Equipment", "", EquipNode.objItemSection)
-                    AddAttribute(TypeNode, "CpItemDescription", sCurrentAreaName)
+                    AddAttribute(TypeNode, "CpItemDescription", sCurrentItemDescription)
                 Else
                     TypeNode = Node
                 End If
@@ -723,12 +720,12 @@ errhandler:
                     Dim NodeItem As XmlNode
                     NodeItem = AddNode("InstallationBulkItemNumber", "", TypeBulkNode)
                     AddAttribute(NodeItem, "Name", sTempIBTypeNum)
-                    AddAttributesToNode(NodeItem, SPMaterialArr, sCurrentAreaName)
+                    AddAttributesToNode(NodeItem, SPMaterialArr, sCurrentItemDescription)
                 End If
             End If
 
 continue_Processing:
-            iColumnOffset += 1
+            iRowOffset += 1
         Loop
         Return True
 
